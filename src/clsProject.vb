@@ -433,3 +433,184 @@ Public Class clsProjectSettings
     End Sub
 
 End Class
+
+''' <summary>
+''' A WRDB project: its entry in the project list, its database and the settings kept in that
+''' database.
+''' </summary>
+Public Class clsProject
+    Public Enum enumDesktopGraphicOption
+        Centered
+    End Enum
+
+    Public Enum enumDesktopColorTheme
+        None
+    End Enum
+
+    Public Enum enumGisOutputOption
+        Points
+    End Enum
+
+    Public Enum enumUnitSource
+        PCode
+    End Enum
+
+    Public Enum enumTableTypes
+        Settings
+        Working
+    End Enum
+
+    Public Enum enumQueryOption
+        Table = 0
+        View = 1
+        Subselect = 2
+    End Enum
+
+    Public Enum enumDisplayRecordCount
+        Always = 1
+    End Enum
+
+    Public Enum enumReportScaling
+        Normal = 3
+    End Enum
+
+    Public Enum enumReportLanguage
+        English = 0
+    End Enum
+
+    Public Property Name As String = ""
+    Public Property Description As String = ""
+    Public Property Password As String = ""
+    Public Property AllowedUsers As String = ""
+    Public Property DB As clsDB
+    Public Property TitlebarText As String = ""
+    Public Property DesktopGraphicFile As String = ""
+    Public Property DesktopGraphicOption As enumDesktopGraphicOption
+    Public Property DesktopColorTheme As enumDesktopColorTheme
+    Public Property WorkingDir As String = ""
+    Public Property MasterDir As String = ""
+    Public Property SupportDir As String = ""
+    Public Property SupportDirProject As String = ""
+    Public Property SQLDir As String = ""
+    Public Property RptDir As String = ""
+    Public Property MasterTableName As String = ""
+    Public Property DisplayRecordCount As enumDisplayRecordCount = enumDisplayRecordCount.Always
+    Public Property QueryOption As enumQueryOption = enumQueryOption.View
+    Public Property ExtendedFieldSize As Boolean
+    Public Property AdvancedMenusVisible As Boolean
+    Public Property IsReadOnly As Boolean
+    Public Property DisplaySeconds As Boolean
+    Public Property WQXVisible As Boolean
+    Public Property SelectAvailable As Boolean
+    Public Property GisQuickList As Boolean
+    Public Property GisQuickTable As Boolean
+    Public Property GisDirectory As String = ""
+    Public Property GisBasemapStations As String = ""
+    Public Property GisBasemapOutput As String = ""
+    Public Property GisOutputOption As enumGisOutputOption
+    Public Property GisClippingLayerFilename As String = ""
+    Public Property GisOutputGridSize As Integer
+    Public Property GisNumPoints As Integer
+    Public Property GisRecalcWeights As Boolean
+    Public Property ReportHeading1 As String = ""
+    Public Property ReportHeading2 As String = ""
+    Public Property ReportScaling As enumReportScaling = enumReportScaling.Normal
+    Public Property ReportLanguage As enumReportLanguage
+    Public Property CriteriaRegGroup As String = ""
+    Public Property IncludeInBackup As Boolean
+    Public Property AutoBDL As Boolean
+    Public Property UnitSource As enumUnitSource
+
+    Private Const MyDocsMarker As String = "%MyDocuments%"
+
+    ''' <summary>
+    ''' One mapping for both directions: a path under the user's My Documents folder gets the
+    ''' marker in place of that folder, and a path that begins with the marker gets the folder
+    ''' back. Any other text is returned unchanged.
+    ''' </summary>
+    Public Shared Function ReplaceMyDocs(Path As String) As String
+        Dim MyDocs As String = My.Computer.FileSystem.SpecialDirectories.MyDocuments
+        If Path.StartsWith(MyDocsMarker, StringComparison.OrdinalIgnoreCase) Then Return MyDocs & Path.Substring(MyDocsMarker.Length)
+        If MyDocs <> "" AndAlso Path.StartsWith(MyDocs, StringComparison.OrdinalIgnoreCase) Then Return MyDocsMarker & Path.Substring(MyDocs.Length)
+        Return Path
+    End Function
+
+    Public Function TableName(TableType As enumTableTypes) As String
+        Return TableType.ToString
+    End Function
+
+    Public Function FullTableName(TableType As enumTableTypes) As String
+        Return DB.FullTableName(TableName(TableType))
+    End Function
+
+    Public Function FullTableName(TableName As String) As String
+        Return DB.FullTableName(TableName)
+    End Function
+
+    ''' <summary>An empty TableName stands for the table type's own name.</summary>
+    Public Function TableExists(TableType As enumTableTypes, TableName As String) As Boolean
+        Return DB.TableExists(If(TableName = "", Me.TableName(TableType), TableName))
+    End Function
+
+    ''' <summary>An empty TableName stands for the table type's own name.</summary>
+    Public Sub CreateTable(TableType As enumTableTypes, TableName As String)
+        DB.CreateTable(FullTableName(If(TableName = "", Me.TableName(TableType), TableName)), GetTableTemplate(TableType))
+    End Sub
+
+    ''' <summary>With IgnoreErrors, a table that cannot be dropped, such as a missing one, is no error.</summary>
+    Public Sub DeleteTable(TableName As String, IgnoreErrors As Boolean)
+        Try
+            DB.ExecuteNonQuery(Nothing, "DROP TABLE " & DB.AddBrackets(FullTableName(TableName)))
+        Catch ex As DbSqlException When IgnoreErrors
+        End Try
+    End Sub
+
+    ''' <summary>True when the user can create and drop a table in the project database.</summary>
+    Public Function HasTablePermissions() As Boolean
+        Try
+            CreateTable(enumTableTypes.Settings, "WRDB_PermissionTest")
+            DeleteTable("WRDB_PermissionTest", False)
+            Return True
+        Catch ex As Exception
+            Return False
+        End Try
+    End Function
+
+    ''' <summary>The template of the table type whose table this is; any other table holds data.</summary>
+    Public Function GetTableTemplate(TableName As String) As DataTable
+        If String.Equals(FullTableName(TableName), FullTableName(enumTableTypes.Settings), StringComparison.OrdinalIgnoreCase) Then Return GetTableTemplate(enumTableTypes.Settings)
+        Return GetTableTemplate(enumTableTypes.Working)
+    End Function
+
+    Public Function GetTableTemplate(TableType As enumTableTypes) As DataTable
+        Dim dt As New DataTable(TableName(TableType))
+        With dt.Columns
+            If TableType = enumTableTypes.Settings Then
+                .Add(NewColumn("SectionName", "Section", GetType(String), 255))
+                .Add(NewColumn("KeyName", "Key", GetType(String), 255))
+                .Add(NewColumn("Setting", "Setting", GetType(String), 255))
+            Else
+                ' The columns stand in the order that clsDataTable.InsertRecordFast fills them.
+                .Add(NewColumn("RecID", "Record ID", GetType(Integer)))
+                .Add(NewColumn("Station_ID", "Station ID", GetType(String), 25))
+                .Add(NewColumn("Date_Time", "Date/Time", GetType(Date)))
+                .Add(NewColumn("PCode", "PCode", GetType(String), 10))
+                .Add(NewColumn("LEW_Pct", "LEW %", GetType(Single)))
+                .Add(NewColumn("Depth_M", "Depth (m)", GetType(Single)))
+                .Add(NewColumn("Agency", "Agency", GetType(String), 5))
+                .Add(NewColumn("CCode", "CCode", GetType(String), 3))
+                .Add(NewColumn("LCode", "LCode", GetType(String), 3))
+                .Add(NewColumn("SCode", "SCode", GetType(String), 3))
+                .Add(NewColumn("QCode", "QCode", GetType(String), 1))
+                .Add(NewColumn("RCode", "RCode", GetType(String), 1))
+                .Add(NewColumn("Result", "Result", GetType(Single)))
+                .Add(NewColumn("Validated", "Validated", GetType(Boolean)))
+                .Add(NewColumn("Create_Update", "Created/Updated", GetType(Date)))
+                .Add(NewColumn("Owner", "Owner", GetType(String), 3))
+                .Add(NewColumn("Track_ID", "Track ID", GetType(Integer)))
+                dt.PrimaryKey = {.Item("RecID")}
+            End If
+        End With
+        Return dt
+    End Function
+End Class

@@ -107,7 +107,7 @@ Friend Module modWRDBProject
 	''' <summary>
 	''' Returns the DefaultValue if the Value param looks null (e.g. DBNULL, Nothing, "", <NULL>, DateTime.MinValue, int.MinValue)
 	''' </summary>
-	Friend Function TestNull(ByVal Value As Object, ByVal DefaultValue As Object) As Object
+	Friend Function TestNull(ByVal Value As Object, Optional ByVal DefaultValue As Object = Nothing) As Object
 		If IsDBNull(Value) OrElse IsNothing(Value) OrElse (TypeOf Value Is String AndAlso String.IsNullOrEmpty(Value)) OrElse (TypeOf Value Is String AndAlso Value.ToString.ToUpper = "<NULL>") OrElse (TypeOf Value Is DateTime AndAlso Value = DateTime.MinValue) OrElse (IsNumeric(Value) AndAlso (Value = Integer.MinValue OrElse Value = Single.MinValue)) Then
 			Return DefaultValue
 		End If
