@@ -77,7 +77,7 @@ Public Class clsApplicationSettings
             Return _UserName
         End Get
         Set(ByVal value As String)
-            _UserName = value
+            _UserName = Left(value.ToUpper, 3)
             SetKey(modSettings.enumKey.UserName, Left(value.ToUpper, 3))
             ' Also records which Windows account set the initials.
             LoginName = Environment.UserName
