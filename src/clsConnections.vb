@@ -190,14 +190,14 @@ Public Class clsConnections
         Dim ini As New clsIniFile(GetIniFileName, True)
         Dim provider As String = ini.GetKeyText(ProjectName, modSettings.enumKey.DatabaseType.ToString())
         Dim ptype As clsDB.enumDBType = clsDB.enumDBType.Texas_ASCII
-        ' Parsing ignores case.
-        [Enum].TryParse(Of clsDB.enumDBType)(provider, True, ptype)
+        ' Parsing ignores case; a missing or unknown type gives Texas_ASCII.
+        If Not [Enum].TryParse(Of clsDB.enumDBType)(provider, True, ptype) Then ptype = clsDB.enumDBType.Texas_ASCII
         Return ptype
     End Function
 
     Public Shared Function GetDatasource(ProjectName As String) As String
         Dim ini As New clsIniFile(GetIniFileName, True)
-        Return ini.GetKeyText(ProjectName, modSettings.enumKey.DataSource.ToString())
+        Return clsProject.ReplaceMyDocs(ini.GetKeyText(ProjectName, modSettings.enumKey.DataSource.ToString()))
     End Function
 
     ''' <summary>
