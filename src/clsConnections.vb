@@ -141,7 +141,7 @@ Public Class clsConnections
                         prj.SQLDir = iniWRDB5.GetKey(clsWRDB5IniFile.enumSection.Project, clsWRDB5IniFile.enumKey.Path_SQL, "")
                         prj.RptDir = iniWRDB5.GetKey(clsWRDB5IniFile.enumSection.Project, clsWRDB5IniFile.enumKey.Path_Rpt, "")
 
-                        prj.SelectAvailable = iniWRDB5.GetKey(clsWRDB5IniFile.enumSection.Project, clsWRDB5IniFile.enumKey.Select_Available, "")
+                        prj.SelectAvailable = iniWRDB5.GetKey(clsWRDB5IniFile.enumSection.Project, clsWRDB5IniFile.enumKey.Select_Available, "False")
                         prj.GisQuickList = iniWRDB5.GetKey(clsWRDB5IniFile.enumSection.Project, clsWRDB5IniFile.enumKey.GisQuickList, "False")
                         prj.GisQuickTable = iniWRDB5.GetKey(clsWRDB5IniFile.enumSection.Project, clsWRDB5IniFile.enumKey.GisQuickTable, "False")
                         prj.GisDirectory = iniWRDB5.GetKey(clsWRDB5IniFile.enumSection.Project, clsWRDB5IniFile.enumKey.GisDirectory, "")
