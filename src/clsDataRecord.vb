@@ -68,8 +68,8 @@ Public Class clsDataRecord : Implements IComparable(Of clsDataRecord)
     ''' <summary> Initialize object from database row values in FieldList order, 
     ''' attempting to deal with NULL values. </summary>
     Public Sub New(SelectValues() As Object)
-        ' Indices must follow FieldList order. Values up to index 15 are read, so the array
-        ' must hold at least 16 elements.
+        ' Indices must follow FieldList order. Values up to index 16 are read, so the array
+        ' must hold at least 17 elements.
         Dim c As Integer = 0
         RecID = TestNull(SelectValues(c), Integer.MinValue)
         c += 1
@@ -102,6 +102,8 @@ Public Class clsDataRecord : Implements IComparable(Of clsDataRecord)
         Owner = TestNull(SelectValues(c))
         c += 1
         TrackID = TestNull(SelectValues(c))
+        c += 1
+        CreateUpdate = TestNull(SelectValues(c))
         c += 1
     End Sub
 

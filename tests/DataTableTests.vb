@@ -21,7 +21,6 @@ Public Class DataTableTests
 
         Dim dt2 As New clsDataTable(prj, "Working")
         Assert.Equal(3, dt2.GetCount())
-        Assert.Equal(0, dt2.GetCount("Create_Update IS NULL"))
         Assert.Equal(2, dt2.GetCount("Station_ID='{0}'", "ST1"))
         Dim recs As List(Of clsDataRecord) = dt2.SelectRecords("Station_ID='ST1'", "PCode")
         Assert.Equal({"DO", "PH"}, recs.Select(Function(r) CStr(r.PCode)))
@@ -34,6 +33,8 @@ Public Class DataTableTests
         ' NULL columns read as missing values.
         Assert.Null(recs(1).DateTime)
         Assert.Equal(Single.MinValue, recs(1).LEWPct)
+        ' Commit filled the empty Create_Update.
+        Assert.IsType(Of Date)(recs(1).CreateUpdate)
         Dim fast As clsDataRecord = dt2.SelectRecords("RecID=2")(0)
         Assert.Equal({"ST2", "TEMP", "EPD"}, {fast.StationID, fast.PCode, fast.Agency})
         Assert.Equal(21.25, fast.Result)
