@@ -96,7 +96,7 @@ Public Class clsDataTable
             Return Nothing
         End If
         While rdr.Read
-            lstResults.Add(rdr.GetValue(0))
+            lstResults.Add(If(rdr.IsDBNull(0), "", rdr.GetValue(0)))
         End While
         rdr.Close()
         Return lstResults
@@ -129,7 +129,7 @@ Public Class clsDataTable
             .TextString(DataRecord.LCode),
             .TextString(DataRecord.SCode),
             .TextString(DataRecord.QCode),
-            IIf(IsNumeric(DataRecord.Result) AndAlso Double.IsInfinity(DataRecord.Result), "NULL", DataRecord.Result.ToString.Replace(CultureInfo.CurrentCulture.NumberFormat.NumberDecimalSeparator, ".")),
+            If(TestNull(DataRecord.Result) Is Nothing OrElse (IsNumeric(DataRecord.Result) AndAlso (Double.IsInfinity(DataRecord.Result) OrElse Double.IsNaN(DataRecord.Result))), "NULL", DataRecord.Result.ToString.Replace(CultureInfo.CurrentCulture.NumberFormat.NumberDecimalSeparator, ".")),
             .TextString(DataRecord.RCode),
             .Numeric(DataRecord.LEWPct),
             .Numeric(DataRecord.DepthM),

@@ -41,10 +41,24 @@ Public Class DataTableTests
         Assert.Equal(50.0, fast.LEWPct)
         Assert.Equal({"ST1", "ST2"}, dt2.SelectDistinctRecords("Station_ID"))
         Assert.Equal({"DO"}, dt2.SelectDistinctRecords("PCode", "Station_ID='ST1' AND Result > 7"))
+        ' A NULL value reads as an empty string.
+        Assert.Equal({"", "ABC"}, dt2.SelectDistinctRecords("CCode"))
 
         Assert.Equal(1, dt2.DeleteRecords("PCode='{0}'", "PH"))
         dt2.Close(clsDataTable.enumEndTransaction.Commit)
         Assert.Equal(2, New clsDataTable(prj, "Working").GetCount())
+    End Sub
+
+    <Fact>
+    Public Sub NaNOrMissingResultsAreInsertedAsNull()
+        Dim dir As String = NewWorkspace()
+        Dim dt As New clsDataTable(NewProject(dir, "Lake"), "Working")
+        dt.InsertRecord(New clsDataRecord("ST1", #5/2/2020#, "DO", Single.NaN))
+        dt.InsertRecord(New clsDataRecord("ST1", #5/3/2020#, "DO", Nothing))
+        dt.InsertRecord(New clsDataRecord With {.StationID = "ST1", .PCode = "DO"})
+        dt.Close(clsDataTable.enumEndTransaction.Commit)
+        Dim recs As List(Of clsDataRecord) = New clsDataTable(dt.Project, "Working").SelectRecords()
+        Assert.Equal({Single.MinValue, Single.MinValue, Single.MinValue}, recs.Select(Function(r) CSng(r.Result)))
     End Sub
 
     <Fact>
