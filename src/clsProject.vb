@@ -127,7 +127,7 @@ Public Class clsProjectSettings
                                 If Not rst.IsDBNull(2) Then Value = rst.GetString(2)
                                 SetKey(Section, Key, Value)
                             End While
-                            rst.Close()
+                            If rst IsNot Nothing Then rst.Close()
                             .DB.CloseConnection()
                         End With
                     End If
@@ -296,7 +296,7 @@ Public Class clsProjectSettings
                         Select Case .DB.DatabaseType
                             Case clsDB.enumDBType.SQLServer
                                 'We need to check to see if the working directory and the db.datasource are the same, then report directory should be the same
-                                .RptDir = CStr(.WorkingDir = Path.GetDirectoryName(.DB.DataSource))
+                                If .WorkingDir = Path.GetDirectoryName(.DB.DataSource) Then .RptDir = .WorkingDir
                             Case clsDB.enumDBType.Excel, clsDB.enumDBType.Plugin, clsDB.enumDBType.Conn
                                 .RptDir = Path.GetDirectoryName(.DB.DataSource)
                         End Select
@@ -427,6 +427,7 @@ Public Class clsProjectSettings
                     .DB.EndTransaction(tn, clsDB.enumEndTransaction.Commit)
                 Catch ex As Exception
                     .DB.EndTransaction(tn, clsDB.enumEndTransaction.Rollback)
+                    Throw
                 End Try
             End With
         End If

@@ -1,3 +1,4 @@
+Imports WRDB.DBProviders
 Imports Xunit
 
 Public Class ProjectSettingsTests
@@ -38,6 +39,22 @@ Public Class ProjectSettingsTests
         Assert.Equal("Heading", back.ReportHeading1)
         Assert.Equal("GA", back.CriteriaRegGroup)
         Assert.Equal("Lake's data", New clsProjectSettings(back).GetKey(enumKey.TitleBarText, ""))
+
+        ' A SQL Server project whose working folder holds its data source keeps its reports there.
+        Dim pond As clsProject = NewProject(dir, "Pond")
+        pond.WorkingDir = dir
+        Call New clsProjectSettings(pond).SetProjectInfo()
+        Assert.Equal(dir, Reload("Pond").RptDir)
+    End Sub
+
+    <Fact>
+    Public Sub FailedSaveIsReported()
+        Dim dir As String = NewWorkspace()
+        Dim prj As clsProject = NewProject(dir, "Lake")
+        Dim settings As New clsProjectSettings(prj)
+        settings.SetProjectInfo()
+        prj.DB.ExecuteNonQuery(Nothing, "DROP TABLE Settings")
+        Assert.Throws(Of DbSqlException)(Sub() settings.Save())
     End Sub
 
     <Fact>
@@ -62,6 +79,11 @@ Public Class ProjectSettingsTests
         settings.SetProjectInfo()
         Assert.Equal("From view", Reload("Lake").TitlebarText)
         Assert.False(prj.DB.TableExists("Settings"))
+
+        ' A view that cannot be read leaves the settings empty.
+        Dim pond As clsProject = NewProject(dir, "Pond")
+        pond.DB.ExecuteNonQuery(Nothing, "CREATE VIEW Settings AS SELECT 1 AS Other")
+        Assert.Equal("none", New clsProjectSettings(pond).GetKey(enumKey.TitleBarText, "none"))
     End Sub
 
     <Fact>
