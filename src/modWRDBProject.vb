@@ -49,9 +49,8 @@ Friend Module modWRDBProject
 			Return ""
 		End If
 
-		Dim byKey() As Byte = New Byte(-1) {}
 		Dim IV() As Byte = {&H12, &H34, &H56, &H78, &H90, &HAB, &HCD, &HEF}
-		byKey = System.Text.Encoding.UTF8.GetBytes(Left(strEncrKey, 8))
+		Dim byKey() As Byte = Encoding.UTF8.GetBytes(Left(strEncrKey, 8))
 
 		Dim des As New DESCryptoServiceProvider()
 		Dim inputByteArray() As Byte = Encoding.UTF8.GetBytes(strText)
@@ -74,19 +73,16 @@ Friend Module modWRDBProject
 			Return ""
 		End If
 
-		Dim byKey() As Byte = New Byte(-1) {}
 		Dim IV() As Byte = {&H12, &H34, &H56, &H78, &H90, &HAB, &HCD, &HEF}
-		Dim inputByteArray() As Byte = New Byte(strText.Length) {}
 		Try
-			byKey = System.Text.Encoding.UTF8.GetBytes(Left(sDecrKey, 8))
+			Dim byKey() As Byte = Encoding.UTF8.GetBytes(Left(sDecrKey, 8))
 			Dim des As New DESCryptoServiceProvider()
-			inputByteArray = Convert.FromBase64String(strText)
+			Dim inputByteArray() As Byte = Convert.FromBase64String(strText)
 			Dim ms As New MemoryStream()
 			Dim cs As New CryptoStream(ms, des.CreateDecryptor(byKey, IV), CryptoStreamMode.Write)
 			cs.Write(inputByteArray, 0, inputByteArray.Length)
 			cs.FlushFinalBlock()
-			Dim encoding1 As Encoding = Encoding.UTF8
-			Return encoding1.GetString(ms.ToArray())
+			Return Encoding.UTF8.GetString(ms.ToArray())
 		Catch e As Exception
 			Throw New ApplicationException("Unable to decrypt password; please respecify.")
 		End Try
