@@ -9,19 +9,19 @@ Public Class clsApplicationSettings
     Public Shared Sub SetKey(ByVal Key As modSettings.enumKey, ByVal KeyText As String)
         ' The enum member's name becomes the registry value name, so renaming a member orphans
         ' values already saved.
-        SaveSetting("WRDB6", "Settings", Key.ToString(), KeyText)
+        SaveSetting(REGAPP, "Settings", Key.ToString(), KeyText)
     End Sub
 
     Public Shared Function GetKey(ByVal Key As modSettings.enumKey, ByVal DefaultKeyText As String) As String
-        Return GetSetting("WRDB6", "Settings", Key.ToString(), DefaultKeyText)
+        Return GetSetting(REGAPP, "Settings", Key.ToString(), DefaultKeyText)
     End Function
 
     Public Shared Sub SetKey(ByVal Section As String, ByVal Key As modSettings.enumKey, ByVal KeyText As String)
-        SaveSetting("WRDB6", Section, Key.ToString(), KeyText)
+        SaveSetting(REGAPP, Section, Key.ToString(), KeyText)
     End Sub
 
     Public Shared Function GetKey(ByVal Section As String, ByVal Key As modSettings.enumKey, ByVal DefaultKeyText As String) As String
-        Return GetSetting("WRDB6", Section, Key.ToString(), DefaultKeyText)
+        Return GetSetting(REGAPP, Section, Key.ToString(), DefaultKeyText)
     End Function
 
     Public Shared Function IsAppDataPathValid() As Boolean
@@ -33,7 +33,7 @@ Public Class clsApplicationSettings
             ' A path set by SetTempAppDataPath overrides the saved registry value for as long as
             ' the program runs.
             If Not String.IsNullOrEmpty(_AppDataPath) Then Return _AppDataPath 'Temporary workspace
-            Dim MyPath As String = GetSetting("WRDB6", "General", "AppDataPath", "")
+            Dim MyPath As String = GetSetting(REGAPP, "General", "AppDataPath", "")
             If Not String.IsNullOrEmpty(MyPath.Trim) Then
                 ' A saved folder that no longer exists yields "" instead of falling through to the
                 ' other choices, so IsAppDataPathValid reports False.
@@ -46,21 +46,21 @@ Public Class clsApplicationSettings
             ' An ini file beside the executable makes the program folder the workspace. The choice
             ' is saved so later reads skip this search.
             If My.Computer.FileSystem.FileExists(IO.Path.Combine(My.Application.Info.DirectoryPath, "WRDB6.ini")) Then
-                SaveSetting("WRDB6", "General", "AppDataPath", My.Application.Info.DirectoryPath)
+                SaveSetting(REGAPP, "General", "AppDataPath", My.Application.Info.DirectoryPath)
                 Return My.Application.Info.DirectoryPath
             End If
             'As last resort:  The WRDB folder in the user's My Documents folder
             If Not String.IsNullOrEmpty(Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments, Environment.SpecialFolderOption.DoNotVerify)) Then
                 MyPath = IO.Path.Combine(My.Computer.FileSystem.SpecialDirectories.MyDocuments, "WRDB")
                 If Not My.Computer.FileSystem.DirectoryExists(MyPath) Then My.Computer.FileSystem.CreateDirectory(MyPath)
-                SaveSetting("WRDB6", "General", "AppDataPath", MyPath)
+                SaveSetting(REGAPP, "General", "AppDataPath", MyPath)
                 Return MyPath
             End If
             ' Reached only when the Documents folder path comes back empty.
             Throw New IO.DirectoryNotFoundException("Could not find 'My Documents' folder.")
         End Get
         Set(ByVal value As String)
-            SaveSetting("WRDB6", "General", "AppDataPath", value)
+            SaveSetting(REGAPP, "General", "AppDataPath", value)
         End Set
     End Property
 
