@@ -252,8 +252,8 @@ Public Class clsProjectSettings
                     .MasterTableName = GetKey(modSettings.enumKey.MasterTable, "")
                     ' DisplayRecordCount and QueryOption are stored as integers, not names,
                     ' and the stored text is converted to a number before becoming the enum.
-                    .DisplayRecordCount = CType(GetKey(modSettings.enumKey.DisplayRecordCount, CStr(1)), clsProject.enumDisplayRecordCount)
-                    .QueryOption = CType(GetKey(modSettings.enumKey.QueryOption, CStr(1)), clsProject.enumQueryOption)
+                    .DisplayRecordCount = CType(GetKey(modSettings.enumKey.DisplayRecordCount, "1"), clsProject.enumDisplayRecordCount)
+                    .QueryOption = CType(GetKey(modSettings.enumKey.QueryOption, CInt(clsProject.enumQueryOption.View).ToString), clsProject.enumQueryOption)
                     .ExtendedFieldSize = CBool(GetKey(modSettings.enumKey.ExtendedFieldSize, "False"))
                     .AdvancedMenusVisible = CBool(GetKey(modSettings.enumKey.AdvancedMenus, "False"))
                     .IsReadOnly = CBool(GetKey(modSettings.enumKey.IsReadOnly, "False"))
@@ -315,8 +315,8 @@ Public Class clsProjectSettings
                     .ReportHeading2 = GetKey(modSettings.enumKey.Rpt_Heading2, "")
                     ' Val returns 0 for non-numeric text instead of throwing, so a damaged
                     ' value becomes the enum member with value 0.
-                    .ReportScaling = CType(Val(GetKey(modSettings.enumKey.Rpt_Scaling, (3).ToString)), clsProject.enumReportScaling)
-                    .ReportLanguage = CType(Val(GetKey(modSettings.enumKey.Rpt_Language, (0).ToString)), clsProject.enumReportLanguage)
+                    .ReportScaling = CType(Val(GetKey(modSettings.enumKey.Rpt_Scaling, "3")), clsProject.enumReportScaling)
+                    .ReportLanguage = CType(Val(GetKey(modSettings.enumKey.Rpt_Language, "0")), clsProject.enumReportLanguage)
                     .CriteriaRegGroup = GetKey(modSettings.enumKey.CriteriaRegGroup, "")
                     .AllowedUsers = GetKey(modSettings.enumKey.AllowedUsers, "")
                     .IncludeInBackup = CBool(GetKey(modSettings.enumKey.AutoBackup, "False"))
