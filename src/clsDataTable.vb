@@ -30,13 +30,13 @@ Public Class clsDataTable
                 cmdInsert = .Connection.CreateCommand
                 Dim strFieldNames As String = ""
                 Dim strParameterNames As String = ""
-                Dim dtResult As DataTable = Project.GetTableTemplate(clsProject.enumTableTypes.Working)
-                For i As Integer = 0 To dtResult.Columns.Count - 1
-                    Dim FieldName As String = dtResult.Columns(i).ColumnName.ToUpper
+                Dim dtTemplate As DataTable = Project.GetTableTemplate(clsProject.enumTableTypes.Working)
+                For i As Integer = 0 To dtTemplate.Columns.Count - 1
+                    Dim FieldName As String = dtTemplate.Columns(i).ColumnName.ToUpper
                     Dim ParameterName As String = .ParameterName(FieldName)
                     strFieldNames &= IIf(i = 0, "", ",") & FieldName
                     strParameterNames &= IIf(i = 0, "", ",") & ParameterName
-                    cmdInsert.Parameters.Add(.Parameter(cmdInsert, ParameterName, dtResult.Columns(i).DataType, dtResult.Columns(i).MaxLength))
+                    cmdInsert.Parameters.Add(.Parameter(cmdInsert, ParameterName, dtTemplate.Columns(i).DataType, dtTemplate.Columns(i).MaxLength))
                 Next
                 cmdInsert.CommandText = String.Format("INSERT INTO {0} ({1}) VALUES ({2})", .AddBrackets(TableName), strFieldNames, strParameterNames)
                 cmdInsert.Connection = .Connection
@@ -174,7 +174,7 @@ Public Class clsDataTable
                                 cmdInsert.Parameters(i).Value = DBNull.Value
                             End If
 
-                        Case 2  '"SampleDate"
+                        Case 2  '"DateTime"
                             If Not IsDBNull(.DateTime) AndAlso .DateTime IsNot Nothing AndAlso IsDate(.DateTime) Then
                                 cmdInsert.Parameters(i).Value = .DateTime
                             Else
