@@ -71,8 +71,8 @@ Public Class clsTableMapping
     ''' backtick.
     ''' </summary>
     Public Function Validate() As Boolean
-        Dim VldCharacter As String = "`"
-        'character that is illegal for detector in string
+        Dim VldCharacter As String = clsConnections.Delimiter
+        'character that is illegal as the delimiter in string
         For ParamListCtr As Integer = 1 To 5
             ' Choose picks the five lists in turn for indexes 1 to 5; any list added to the
             ' mapping must be added here and to the loop bound.
