@@ -78,7 +78,7 @@ Public Class clsApplicationSettings
         End Get
         Set(ByVal value As String)
             _UserName = Left(value.ToUpper, 3)
-            SetKey(modSettings.enumKey.UserName, Left(value.ToUpper, 3))
+            SetKey(modSettings.enumKey.UserName, _UserName)
             ' Also records which Windows account set the initials.
             LoginName = Environment.UserName
         End Set
